@@ -9,7 +9,7 @@ Public Module MongoCTX
     ''' </summary>
     Public Function ConexaoMongoDB() As MongoDatabase
         Dim conStr As String = CYTARIA.Config.ConStr.MongoDB.ConnectionString
-        Dim clt As MongoClient = New MongoClient(conStr, False)
+        Dim clt As MongoClient = New MongoClient(conStr)
         Dim MongoServer As MongoServer = clt.GetServer
 
         Dim banco As MongoDatabase = MongoServer.GetDatabase("norrozo")

@@ -279,7 +279,7 @@ Public Class svcADMUsuarios
 
         Dim c As MongoDB.Driver.MongoCollection(Of DB.Usuario) = MongoCTX.ConexaoMongoDB.GetCollection(Of DB.Usuario)("tbUsuarios")
 
-        Dim q As MongoDB.Driver.IMongoQuery = MongoDB.Driver.Builders.Query.EQ("_id", P.ID)
+        Dim q As MongoDB.Driver.IMongoQuery = MongoDB.Driver.Builders.Query.EQ("_id", CInt(Val(P.ID)))
 
         Dim u As DB.Usuario = c.FindOne(q)
 

@@ -40,7 +40,7 @@ Public Class svcBlog
 
         Dim QUERY As IMongoQuery
         If IsNumeric(ID) Then
-            QUERY = Builders.Query.Matches("_id", New BsonRegularExpression(ID))
+            QUERY = Builders.Query.EQ("_id", CInt(ID))
         Else
             ' Escape makes the slug literal text. The match ignores case and is unanchored, so the
             ' first post whose slug contains the text is returned.

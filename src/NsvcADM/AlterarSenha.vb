@@ -1,0 +1,5 @@
+Namespace NsvcADM
+Public Class AlterarSenha
+    Public Property Senha As String
+End Class
+End Namespace

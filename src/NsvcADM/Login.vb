@@ -1,0 +1,6 @@
+Namespace NsvcADM
+Public Class Login
+    Public Property Email As String
+    Public Property Senha As String
+End Class
+End Namespace

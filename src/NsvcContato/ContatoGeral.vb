@@ -1,0 +1,8 @@
+Namespace NsvcContato
+Public Class ContatoGeral
+    Public Property Nome As String
+    Public Property Email As String
+    Public Property Telefone As String
+    Public Property Mensagem As String
+End Class
+End Namespace

@@ -1,0 +1,487 @@
+' MongoStandIn: a small in-memory stand-in for a MongoDB server, for running and testing the site
+' here, where no MongoDB server can be had. It speaks the legacy wire protocol the way
+' mongocsharpdriver 1.9.2 uses it: OP_QUERY/OP_REPLY (commands on "db.$cmd"), OP_GET_MORE,
+' OP_KILL_CURSORS, and OP_INSERT/OP_UPDATE/OP_DELETE followed by getlasterror. It reports itself
+' as MongoDB 2.4 (no maxWireVersion), so the driver uses those legacy write messages rather than
+' write commands. All BSON reading and writing is done by the driver's MongoDB.Bson assembly.
+'
+' Run: mono MongoStandIn.exe PORT [SEEDFILE]   (listens on 127.0.0.1:PORT only, until killed)
+' SEEDFILE: extended JSON whose top-level fields are namespaces holding arrays of documents,
+'   e.g. {"norrozo.counters": [{"_id": "IDBlog", "seq": 0}], "norrozo.tbModulos": [ ... ]}
+' Set MONGOSTANDIN_LOG=1 to log every message received to stderr.
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports MongoDB.Bson
+Imports MongoDB.Bson.Serialization
+
+Module MongoStandIn
+    ReadOnly StoreLock As New Object
+    ReadOnly Store As New Dictionary(Of String, List(Of BsonDocument))   ' namespace -> documents
+    ReadOnly Cursors As New Dictionary(Of Long, Cursor)
+    Dim NextCursorId As Long, NextConnId, NextRequestId As Integer
+    ReadOnly LogOn As Boolean = Environment.GetEnvironmentVariable("MONGOSTANDIN_LOG") = "1"
+
+    Class Cursor
+        Public Docs As List(Of BsonDocument)
+        Public Pos As Integer
+    End Class
+
+    Class Conn
+        Public Id As Integer
+        Public LastError As BsonDocument
+    End Class
+
+    Function Main(args() As String) As Integer
+        If args.Length < 1 Then Console.Error.WriteLine("usage: mono MongoStandIn.exe PORT [SEEDFILE]") : Return 2
+        Dim port = Integer.Parse(args(0))
+        If args.Length > 1 Then SeedFrom(args(1))
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Console.WriteLine("MongoStandIn listening on 127.0.0.1:" & port)
+        Console.Out.Flush()
+        Do
+            Dim client = listener.AcceptTcpClient()
+            Dim t As New Thread(AddressOf Serve)
+            t.IsBackground = True
+            t.Start(client)
+        Loop
+    End Function
+
+    Sub SeedFrom(path As String)
+        Dim root = BsonSerializer.Deserialize(Of BsonDocument)(File.ReadAllText(path))
+        For Each el In root
+            For Each d In el.Value.AsBsonArray
+                Dim err = InsertOne(el.Name, d.AsBsonDocument)
+                If err IsNot Nothing Then Throw New Exception("seed " & el.Name & ": " & err)
+            Next
+            Log("seeded " & el.Name & " with " & el.Value.AsBsonArray.Count & " documents")
+        Next
+    End Sub
+
+    Sub Log(text As String)
+        If LogOn Then Console.Error.WriteLine(text)
+    End Sub
+
+    Function Brief(d As BsonDocument) As String
+        Dim s = If(d Is Nothing, "", d.ToJson())
+        Return If(s.Length > 400, s.Substring(0, 400) & "...", s)
+    End Function
+
+    ' ---------- connection and message framing ----------
+
+    Sub Serve(o As Object)
+        Dim client = DirectCast(o, TcpClient)
+        Dim c As New Conn With {.Id = Interlocked.Increment(NextConnId)}
+        Log("conn " & c.Id & " opened")
+        Try
+            Using client
+                Dim s = client.GetStream()
+                Do
+                    Dim head = ReadExact(s, 16)
+                    If head Is Nothing Then Exit Do
+                    Dim body = ReadExact(s, BitConverter.ToInt32(head, 0) - 16)
+                    If body Is Nothing Then Exit Do
+                    Dim reply = Handle(c, BitConverter.ToInt32(head, 4), BitConverter.ToInt32(head, 12), New Reader With {.B = body})
+                    If reply IsNot Nothing Then s.Write(reply, 0, reply.Length)
+                Loop
+            End Using
+        Catch ex As Exception
+            Log("conn " & c.Id & " error: " & ex.Message)
+        End Try
+        Log("conn " & c.Id & " closed")
+    End Sub
+
+    Function ReadExact(s As Stream, n As Integer) As Byte()
+        Dim b(n - 1) As Byte, got = 0
+        While got < n
+            Dim r = s.Read(b, got, n - got)
+            If r <= 0 Then Return Nothing
+            got += r
+        End While
+        Return b
+    End Function
+
+    Class Reader
+        Public B As Byte()
+        Public Pos As Integer
+        Function Int32() As Integer
+            Pos += 4 : Return BitConverter.ToInt32(B, Pos - 4)
+        End Function
+        Function Int64() As Long
+            Pos += 8 : Return BitConverter.ToInt64(B, Pos - 8)
+        End Function
+        Function CString() As String
+            Dim e = Array.IndexOf(B, CByte(0), Pos)
+            Dim s = System.Text.Encoding.UTF8.GetString(B, Pos, e - Pos)
+            Pos = e + 1 : Return s
+        End Function
+        Function More() As Boolean
+            Return Pos < B.Length
+        End Function
+        Function Doc() As BsonDocument
+            Dim n = BitConverter.ToInt32(B, Pos)
+            Dim d = BsonSerializer.Deserialize(Of BsonDocument)(New MemoryStream(B, Pos, n))
+            Pos += n : Return d
+        End Function
+    End Class
+
+    Function Reply(responseTo As Integer, flags As Integer, cursorId As Long, from As Integer, docs As List(Of BsonDocument)) As Byte()
+        Using ms As New MemoryStream, w As New BinaryWriter(ms)
+            w.Write(0) : w.Write(Interlocked.Increment(NextRequestId)) : w.Write(responseTo) : w.Write(1)
+            w.Write(flags) : w.Write(cursorId) : w.Write(from) : w.Write(docs.Count)
+            docs.ForEach(Sub(d) w.Write(d.ToBson()))
+            w.Flush()
+            Dim b = ms.ToArray()
+            BitConverter.GetBytes(b.Length).CopyTo(b, 0)
+            Return b
+        End Using
+    End Function
+
+    Function One(d As BsonDocument) As List(Of BsonDocument)
+        Return New List(Of BsonDocument) From {d}
+    End Function
+
+    ' ---------- message handling ----------
+
+    Function Handle(c As Conn, requestId As Integer, op As Integer, m As Reader) As Byte()
+        Select Case op
+            Case 2004 ' OP_QUERY
+                m.Int32() ' flags
+                Dim ns = m.CString(), skip = m.Int32(), nret = m.Int32(), q = m.Doc()
+                Dim fields = If(m.More(), m.Doc(), Nothing) ' field selector: ignored, all fields are returned
+                Log("conn " & c.Id & " QUERY " & ns & " skip=" & skip & " n=" & nret & " " & Brief(q) & If(fields Is Nothing, "", " fields=" & Brief(fields)))
+                SyncLock StoreLock
+                    Try
+                        If ns.EndsWith(".$cmd") Then
+                            Dim cmd = If(q.Contains("$query"), q("$query").AsBsonDocument, q)
+                            Dim res = Command(c, ns.Substring(0, ns.Length - 5), cmd)
+                            Log("  -> " & Brief(res))
+                            Return Reply(requestId, 0, 0, 0, One(res))
+                        End If
+                        Dim filter = If(q.Contains("$query"), q("$query").AsBsonDocument, q) ' {$query, $orderby, ...} or a plain query
+                        Dim order = If(q.Contains("$query") AndAlso q.Contains("$orderby"), q("$orderby").AsBsonDocument, Nothing)
+                        Dim found = Find(ns, filter)
+                        If order IsNot Nothing AndAlso order.ElementCount > 0 Then found = found.OrderBy(Function(x) x, New SortBy With {.Spec = order}).ToList()
+                        found = found.Skip(Math.Max(skip, 0)).ToList()
+                        Return FirstBatch(requestId, found, nret)
+                    Catch ex As Exception
+                        Log("  -> error " & ex.Message) ' a failed command answers ok: 0, a failed query sets QueryFailure
+                        If ns.EndsWith(".$cmd") Then Return Reply(requestId, 0, 0, 0, One(New BsonDocument From {{"ok", 0.0}, {"errmsg", ex.Message}}))
+                        Return Reply(requestId, 2, 0, 0, One(New BsonDocument From {{"$err", ex.Message}, {"code", 2}}))
+                    End Try
+                End SyncLock
+            Case 2005 ' OP_GET_MORE
+                m.Int32()
+                Dim ns = m.CString(), nret = m.Int32(), id = m.Int64()
+                Log("conn " & c.Id & " GET_MORE " & ns & " n=" & nret & " cursor=" & id)
+                SyncLock StoreLock
+                    Dim cur As Cursor = Nothing
+                    If Not Cursors.TryGetValue(id, cur) Then Return Reply(requestId, 1, 0, 0, New List(Of BsonDocument))
+                    Dim take = If(nret = 0, cur.Docs.Count, Math.Abs(nret))
+                    Dim batch = cur.Docs.Skip(cur.Pos).Take(take).ToList()
+                    Dim from = cur.Pos
+                    cur.Pos += batch.Count
+                    If cur.Pos >= cur.Docs.Count OrElse nret < 0 Then Cursors.Remove(id) : id = 0
+                    Return Reply(requestId, 0, id, from, batch)
+                End SyncLock
+            Case 2007 ' OP_KILL_CURSORS
+                m.Int32()
+                Dim n = m.Int32()
+                SyncLock StoreLock
+                    For i = 1 To n
+                        Cursors.Remove(m.Int64())
+                    Next
+                End SyncLock
+                Log("conn " & c.Id & " KILL_CURSORS " & n)
+            Case 2002 ' OP_INSERT
+                Dim flags = m.Int32(), ns = m.CString()
+                Dim err As String = Nothing
+                SyncLock StoreLock
+                    While m.More() AndAlso (err Is Nothing OrElse (flags And 1) <> 0) ' ContinueOnError goes on past an error
+                        Dim d = m.Doc()
+                        Log("conn " & c.Id & " INSERT " & ns & " " & Brief(d))
+                        err = If(InsertOne(ns, d), err)
+                    End While
+                End SyncLock
+                c.LastError = If(err Is Nothing, New BsonDocument("n", 0), ErrorDoc(err))
+            Case 2001 ' OP_UPDATE
+                m.Int32()
+                Dim ns = m.CString(), flags = m.Int32(), sel = m.Doc(), upd = m.Doc()
+                Log("conn " & c.Id & " UPDATE " & ns & " flags=" & flags & " " & Brief(sel) & " " & Brief(upd))
+                SyncLock StoreLock
+                    c.LastError = Update(ns, sel, upd, (flags And 1) <> 0, (flags And 2) <> 0)
+                End SyncLock
+            Case 2006 ' OP_DELETE
+                m.Int32()
+                Dim ns = m.CString(), flags = m.Int32(), sel = m.Doc()
+                Log("conn " & c.Id & " DELETE " & ns & " flags=" & flags & " " & Brief(sel))
+                SyncLock StoreLock
+                    c.LastError = Delete(ns, sel, (flags And 1) <> 0)
+                End SyncLock
+            Case Else
+                Log("conn " & c.Id & " unsupported opcode " & op & ", closing")
+                Throw New NotSupportedException("opcode " & op)
+        End Select
+        Return Nothing
+    End Function
+
+    Function FirstBatch(requestId As Integer, found As List(Of BsonDocument), nret As Integer) As Byte()
+        ' 0 = all, negative or 1 = single batch of that many; above 1 = batch size, rest via OP_GET_MORE
+        Dim take = If(nret = 0, found.Count, Math.Abs(nret))
+        Dim id As Long = 0
+        If nret > 1 AndAlso found.Count > take Then
+            NextCursorId += 1 : id = NextCursorId
+            Cursors(id) = New Cursor With {.Docs = found, .Pos = take}
+        End If
+        Log("  -> " & Math.Min(take, found.Count) & " of " & found.Count & " docs, cursor " & id)
+        Return Reply(requestId, 0, id, 0, found.Take(take).ToList())
+    End Function
+
+    Function Command(c As Conn, db As String, cmd As BsonDocument) As BsonDocument
+        Dim name = cmd.GetElement(0).Name
+        Select Case name.ToLowerInvariant()
+            Case "ismaster"
+                Return New BsonDocument From {{"ismaster", True}, {"maxBsonObjectSize", 16777216}, {"maxMessageSizeBytes", 48000000},
+                                              {"localTime", New BsonDateTime(DateTime.UtcNow)}, {"ok", 1.0}}
+            Case "buildinfo"
+                Return New BsonDocument From {{"version", "2.4.14"}, {"gitVersion", "mongostandin"}, {"sysInfo", "MongoStandIn (in-memory stand-in)"}, {"versionArray", New BsonArray From {2, 4, 14, 0}},
+                                              {"bits", 64}, {"debug", False}, {"maxBsonObjectSize", 16777216}, {"ok", 1.0}}
+            Case "ping"
+                Return New BsonDocument("ok", 1.0)
+            Case "getnonce"
+                Return New BsonDocument From {{"nonce", Guid.NewGuid().ToString("N").Substring(0, 16)}, {"ok", 1.0}}
+            Case "getlasterror"
+                Dim r = If(c.LastError, New BsonDocument("n", 0)).DeepClone().AsBsonDocument
+                If Not r.Contains("err") Then r.Add("err", BsonNull.Value)
+                r.Add("connectionId", c.Id) : r.Add("ok", 1.0)
+                Return r
+            Case "count"
+                Dim q = cmd.GetValue("query", BsonNull.Value)
+                Dim n = Find(db & "." & cmd(0).AsString, If(q.IsBsonDocument, q.AsBsonDocument, New BsonDocument)).Count
+                Dim skip = CInt(cmd.GetValue("skip", 0).ToDouble()), limit = Math.Abs(CInt(cmd.GetValue("limit", 0).ToDouble()))
+                n = Math.Max(0, n - skip) : If limit > 0 Then n = Math.Min(n, limit)
+                Return New BsonDocument From {{"n", CDbl(n)}, {"ok", 1.0}}
+            Case Else
+                Return New BsonDocument From {{"ok", 0.0}, {"errmsg", "no such cmd: " & name}, {"code", 59}}
+        End Select
+    End Function
+
+    ' ---------- the store ----------
+
+    Function Coll(ns As String) As List(Of BsonDocument)
+        Dim l As List(Of BsonDocument) = Nothing
+        If Not Store.TryGetValue(ns, l) Then l = New List(Of BsonDocument) : Store(ns) = l
+        Return l
+    End Function
+
+    Function Find(ns As String, q As BsonDocument) As List(Of BsonDocument)
+        Return Coll(ns).Where(Function(d) Matches(d, q)).ToList()
+    End Function
+
+    Function ErrorDoc(msg As String) As BsonDocument
+        Dim code = If(msg.StartsWith("E11000"), 11000, If(msg.StartsWith("Mod on _id"), 10148, 9))
+        Return New BsonDocument From {{"err", msg}, {"code", code}, {"n", 0}}
+    End Function
+
+    ' Stores a copy of d with _id first (an ObjectId is made if it has none); returns an error or Nothing.
+    Function InsertOne(ns As String, d As BsonDocument) As String
+        d = d.DeepClone().AsBsonDocument
+        Dim id As BsonValue = Nothing
+        If d.TryGetValue("_id", id) Then d.Remove("_id") Else id = ObjectId.GenerateNewId()
+        d.InsertAt(0, New BsonElement("_id", id))
+        Dim list = Coll(ns)
+        If list.Any(Function(x) ValuesEqual(x("_id"), id)) Then
+            Return "E11000 duplicate key error index: " & ns & ".$_id_  dup key: { : " & id.ToJson() & " }"
+        End If
+        list.Add(d)
+        Return Nothing
+    End Function
+
+    Function IsOps(d As BsonDocument) As Boolean
+        Return d.ElementCount > 0 AndAlso d.GetElement(0).Name.StartsWith("$")
+    End Function
+
+    Function IsPlainValue(name As String, v As BsonValue) As Boolean ' an equality condition, not an operator or regex
+        Return Not name.StartsWith("$") AndAlso Not v.IsBsonRegularExpression AndAlso Not (v.IsBsonDocument AndAlso IsOps(v.AsBsonDocument))
+    End Function
+
+    Function Update(ns As String, sel As BsonDocument, upd As BsonDocument, upsert As Boolean, multi As Boolean) As BsonDocument
+        Dim list = Coll(ns), n = 0
+        Try
+            For i = 0 To list.Count - 1
+                If Not Matches(list(i), sel) Then Continue For
+                Dim nd As BsonDocument
+                If IsOps(upd) Then
+                    nd = ApplyOps(list(i).DeepClone().AsBsonDocument, upd)
+                Else
+                    nd = upd.DeepClone().AsBsonDocument
+                    nd.Remove("_id")
+                    nd.InsertAt(0, New BsonElement("_id", list(i)("_id")))
+                End If
+                If Not ValuesEqual(nd("_id"), list(i)("_id")) Then Return ErrorDoc("Mod on _id not allowed")
+                list(i) = nd : n += 1
+                If Not multi Then Exit For
+            Next
+            If n > 0 Then Return New BsonDocument From {{"updatedExisting", True}, {"n", n}}
+            If Not upsert Then Return New BsonDocument From {{"updatedExisting", False}, {"n", 0}}
+            Dim doc As BsonDocument
+            If IsOps(upd) Then
+                doc = ApplyOps(New BsonDocument(sel.Where(Function(e) IsPlainValue(e.Name, e.Value))), upd) ' query's equality fields, then the ops
+            Else
+                doc = upd.DeepClone().AsBsonDocument
+            End If
+            If Not doc.Contains("_id") AndAlso sel.Contains("_id") AndAlso IsPlainValue("_id", sel("_id")) Then doc.InsertAt(0, New BsonElement("_id", sel("_id")))
+            Dim err = InsertOne(ns, doc)
+            If err IsNot Nothing Then Return ErrorDoc(err)
+            Dim id = Coll(ns).Last()("_id")
+            Return New BsonDocument From {{"updatedExisting", False}, {"n", 1}, {"upserted", id}}
+        Catch ex As Exception
+            Return ErrorDoc(ex.Message)
+        End Try
+    End Function
+
+    Function ApplyOps(d As BsonDocument, upd As BsonDocument) As BsonDocument
+        For Each op In upd
+            For Each e In op.Value.AsBsonDocument
+                Select Case op.Name
+                    Case "$set", "$setOnInsert" : d(e.Name) = e.Value
+                    Case "$unset" : d.Remove(e.Name)
+                    Case Else : Throw New Exception("Invalid modifier specified: " & op.Name)
+                End Select
+            Next
+        Next
+        Return d
+    End Function
+
+    Function Delete(ns As String, sel As BsonDocument, singleRemove As Boolean) As BsonDocument
+        Dim list = Coll(ns), n = 0
+        Try
+            If singleRemove Then ' removes the first match only
+                Dim i = list.FindIndex(Function(d) Matches(d, sel))
+                If i >= 0 Then list.RemoveAt(i) : n = 1
+            Else
+                n = list.RemoveAll(Function(d) Matches(d, sel))
+            End If
+            Return New BsonDocument("n", n)
+        Catch ex As Exception
+            Return ErrorDoc(ex.Message)
+        End Try
+    End Function
+
+    ' ---------- matching, as MongoDB does it ----------
+
+    Function Matches(d As BsonDocument, q As BsonDocument) As Boolean
+        For Each e In q
+            Select Case e.Name
+                Case "$and" : If Not e.Value.AsBsonArray.All(Function(x) Matches(d, x.AsBsonDocument)) Then Return False
+                Case "$or" : If Not e.Value.AsBsonArray.Any(Function(x) Matches(d, x.AsBsonDocument)) Then Return False
+                Case "$nor" : If e.Value.AsBsonArray.Any(Function(x) Matches(d, x.AsBsonDocument)) Then Return False
+                Case Else
+                    If e.Name.StartsWith("$") Then Throw New Exception("bad query: unknown top level operator: " & e.Name)
+                    Dim v As BsonValue = Nothing
+                    Dim has = d.TryGetValue(e.Name, v)
+                    If Not FieldMatches(has, v, e.Value) Then Return False
+            End Select
+        Next
+        Return True
+    End Function
+
+    Function FieldMatches(has As Boolean, v As BsonValue, cond As BsonValue) As Boolean
+        If cond.IsBsonRegularExpression Then Return RegexMatch(has, v, cond.AsBsonRegularExpression)
+        If Not (cond.IsBsonDocument AndAlso IsOps(cond.AsBsonDocument)) Then Return EqMatch(has, v, cond)
+        Dim cd = cond.AsBsonDocument
+        For Each op In cd
+            Dim a = op.Value
+            Select Case op.Name
+                Case "$eq" : If Not EqMatch(has, v, a) Then Return False
+                Case "$ne" : If EqMatch(has, v, a) Then Return False
+                Case "$gt", "$gte", "$lt", "$lte"
+                    If Not has OrElse Not Elements(v).Any(Function(x) CompareOk(op.Name, x, a)) Then Return False
+                Case "$in" : If Not a.AsBsonArray.Any(Function(x) FieldMatches(has, v, x)) Then Return False
+                Case "$nin" : If a.AsBsonArray.Any(Function(x) FieldMatches(has, v, x)) Then Return False
+                Case "$exists" : If has <> a.ToBoolean() Then Return False
+                Case "$not" : If FieldMatches(has, v, a) Then Return False
+                Case "$regex"
+                    Dim re = If(a.IsBsonRegularExpression, a.AsBsonRegularExpression, New BsonRegularExpression(a.AsString, cd.GetValue("$options", "").AsString))
+                    If Not RegexMatch(has, v, re) Then Return False
+                Case "$options" ' goes with $regex
+                Case Else : Throw New Exception("bad query: invalid operator: " & op.Name)
+            End Select
+        Next
+        Return True
+    End Function
+
+    ' The value itself, plus its elements when it is an array (MongoDB matches either).
+    Function Elements(v As BsonValue) As IEnumerable(Of BsonValue)
+        If v.IsBsonArray Then Return {v}.Concat(v.AsBsonArray)
+        Return {v}
+    End Function
+
+    Function EqMatch(has As Boolean, v As BsonValue, val As BsonValue) As Boolean
+        If val.IsBsonNull AndAlso (Not has OrElse v.IsBsonNull) Then Return True
+        Return has AndAlso Elements(v).Any(Function(x) ValuesEqual(x, val))
+    End Function
+
+    Function RegexMatch(has As Boolean, v As BsonValue, re As BsonRegularExpression) As Boolean
+        If Not has Then Return False
+        Dim r = re.ToRegex() ' options i, m, s, x become IgnoreCase, Multiline, Singleline, IgnorePatternWhitespace
+        Return Elements(v).Any(Function(x) (x.IsString AndAlso r.IsMatch(x.AsString)) OrElse (x.IsBsonRegularExpression AndAlso x.Equals(re)))
+    End Function
+
+    Function ValuesEqual(a As BsonValue, b As BsonValue) As Boolean
+        If a.IsNumeric AndAlso b.IsNumeric Then Return CompareNumbers(a, b) = 0
+        If a.BsonType <> b.BsonType Then Return False
+        Select Case a.BsonType
+            Case BsonType.String : Return String.Equals(a.AsString, b.AsString, StringComparison.Ordinal)
+            Case BsonType.Document ' same names in the same order, values equal as above
+                Dim x = a.AsBsonDocument, y = b.AsBsonDocument
+                Return x.ElementCount = y.ElementCount AndAlso x.Zip(y, Function(p, q) p.Name = q.Name AndAlso ValuesEqual(p.Value, q.Value)).All(Function(t) t)
+            Case BsonType.Array
+                Dim x = a.AsBsonArray, y = b.AsBsonArray
+                Return x.Count = y.Count AndAlso x.Zip(y, Function(p, q) ValuesEqual(p, q)).All(Function(t) t)
+            Case Else : Return a.Equals(b)
+        End Select
+    End Function
+
+    Function CompareNumbers(a As BsonValue, b As BsonValue) As Integer
+        If Not a.IsDouble AndAlso Not b.IsDouble Then Return a.ToInt64().CompareTo(b.ToInt64())
+        Return a.ToDouble().CompareTo(b.ToDouble())
+    End Function
+
+    ' MongoDB's order of types, then values within a type.
+    ReadOnly TypeOrder As String() = ("MinKey|Null,Undefined|Double,Int32,Int64|String,Symbol|Document|Array|Binary|ObjectId|Boolean|" &
+                                      "DateTime|Timestamp|RegularExpression").Split("|"c)
+    Function TypeRank(v As BsonValue) As Integer
+        If v.BsonType = BsonType.MaxKey Then Return 99
+        Dim i = Array.FindIndex(TypeOrder, Function(g) g.Split(","c).Contains(v.BsonType.ToString()))
+        Return If(i < 0, 50, i)
+    End Function
+
+    Function CompareValues(a As BsonValue, b As BsonValue) As Integer
+        Dim ra = TypeRank(a), rb = TypeRank(b)
+        If ra <> rb Then Return ra.CompareTo(rb)
+        If ra = 2 Then Return CompareNumbers(a, b)
+        If ra = 3 Then Return String.CompareOrdinal(a.ToString(), b.ToString())
+        Return a.CompareTo(b)
+    End Function
+
+    Function CompareOk(op As String, x As BsonValue, a As BsonValue) As Boolean
+        If TypeRank(x) <> TypeRank(a) Then Return False ' $gt etc. only compare within one type
+        Dim c = CompareValues(x, a)
+        Return If(op = "$gt", c > 0, If(op = "$gte", c >= 0, If(op = "$lt", c < 0, c <= 0)))
+    End Function
+
+    Class SortBy
+        Implements IComparer(Of BsonDocument)
+        Public Spec As BsonDocument
+        Function Compare(x As BsonDocument, y As BsonDocument) As Integer Implements IComparer(Of BsonDocument).Compare
+            For Each e In Spec
+                Dim c = CompareValues(x.GetValue(e.Name, BsonNull.Value), y.GetValue(e.Name, BsonNull.Value))
+                If c <> 0 Then Return If(e.Value.ToDouble() < 0, -c, c)
+            Next
+            Return 0
+        End Function
+    End Class
+End Module

@@ -1,7 +1,7 @@
 ' MongoStandIn: a small in-memory stand-in for a MongoDB server, for running and testing the site
 ' here, where no MongoDB server can be had. It speaks the legacy wire protocol the way
-' mongocsharpdriver 1.9.2 uses it: OP_QUERY/OP_REPLY (commands on "db.$cmd"), OP_GET_MORE,
-' OP_KILL_CURSORS, and OP_INSERT/OP_UPDATE/OP_DELETE followed by getlasterror. It reports itself
+' mongocsharpdriver 1.9.2 uses it: OP_QUERY/OP_REPLY (commands on "db.$cmd"),
+' and OP_INSERT/OP_UPDATE/OP_DELETE followed by getlasterror. It reports itself
 ' as MongoDB 2.4 (no maxWireVersion), so the driver uses those legacy write messages rather than
 ' write commands. All BSON reading and writing is done by the driver's MongoDB.Bson assembly.
 '
@@ -19,14 +19,8 @@ Imports MongoDB.Bson.Serialization
 Module MongoStandIn
     ReadOnly StoreLock As New Object
     ReadOnly Store As New Dictionary(Of String, List(Of BsonDocument))   ' namespace -> documents
-    ReadOnly Cursors As New Dictionary(Of Long, Cursor)
-    Dim NextCursorId As Long, NextConnId, NextRequestId As Integer
+    Dim NextConnId, NextRequestId As Integer
     ReadOnly LogOn As Boolean = Environment.GetEnvironmentVariable("MONGOSTANDIN_LOG") = "1"
-
-    Class Cursor
-        Public Docs As List(Of BsonDocument)
-        Public Pos As Integer
-    End Class
 
     Class Conn
         Public Id As Integer
@@ -160,41 +154,15 @@ Module MongoStandIn
                             Log("  -> " & Brief(res))
                             Return Reply(requestId, 0, 0, 0, One(res))
                         End If
-                        Dim filter = If(q.Contains("$query"), q("$query").AsBsonDocument, q) ' {$query, $orderby, ...} or a plain query
-                        Dim order = If(q.Contains("$query") AndAlso q.Contains("$orderby"), q("$orderby").AsBsonDocument, Nothing)
-                        Dim found = Find(ns, filter)
-                        If order IsNot Nothing AndAlso order.ElementCount > 0 Then found = found.OrderBy(Function(x) x, New SortBy With {.Spec = order}).ToList()
-                        found = found.Skip(Math.Max(skip, 0)).ToList()
-                        Return FirstBatch(requestId, found, nret)
+                        Dim found = Find(ns, If(q.Contains("$query"), q("$query").AsBsonDocument, q)).Skip(Math.Max(skip, 0))
+                        ' All in one batch with no cursor: 0 asks for all, 1 or -1 for one (FindOne).
+                        Return Reply(requestId, 0, 0, 0, If(nret = 0, found, found.Take(Math.Abs(nret))).ToList())
                     Catch ex As Exception
                         Log("  -> error " & ex.Message) ' a failed command answers ok: 0, a failed query sets QueryFailure
                         If ns.EndsWith(".$cmd") Then Return Reply(requestId, 0, 0, 0, One(New BsonDocument From {{"ok", 0.0}, {"errmsg", ex.Message}}))
                         Return Reply(requestId, 2, 0, 0, One(New BsonDocument From {{"$err", ex.Message}, {"code", 2}}))
                     End Try
                 End SyncLock
-            Case 2005 ' OP_GET_MORE
-                m.Int32()
-                Dim ns = m.CString(), nret = m.Int32(), id = m.Int64()
-                Log("conn " & c.Id & " GET_MORE " & ns & " n=" & nret & " cursor=" & id)
-                SyncLock StoreLock
-                    Dim cur As Cursor = Nothing
-                    If Not Cursors.TryGetValue(id, cur) Then Return Reply(requestId, 1, 0, 0, New List(Of BsonDocument))
-                    Dim take = If(nret = 0, cur.Docs.Count, Math.Abs(nret))
-                    Dim batch = cur.Docs.Skip(cur.Pos).Take(take).ToList()
-                    Dim from = cur.Pos
-                    cur.Pos += batch.Count
-                    If cur.Pos >= cur.Docs.Count OrElse nret < 0 Then Cursors.Remove(id) : id = 0
-                    Return Reply(requestId, 0, id, from, batch)
-                End SyncLock
-            Case 2007 ' OP_KILL_CURSORS
-                m.Int32()
-                Dim n = m.Int32()
-                SyncLock StoreLock
-                    For i = 1 To n
-                        Cursors.Remove(m.Int64())
-                    Next
-                End SyncLock
-                Log("conn " & c.Id & " KILL_CURSORS " & n)
             Case 2002 ' OP_INSERT
                 Dim flags = m.Int32(), ns = m.CString()
                 Dim err As String = Nothing
@@ -225,18 +193,6 @@ Module MongoStandIn
                 Throw New NotSupportedException("opcode " & op)
         End Select
         Return Nothing
-    End Function
-
-    Function FirstBatch(requestId As Integer, found As List(Of BsonDocument), nret As Integer) As Byte()
-        ' 0 = all, negative or 1 = single batch of that many; above 1 = batch size, rest via OP_GET_MORE
-        Dim take = If(nret = 0, found.Count, Math.Abs(nret))
-        Dim id As Long = 0
-        If nret > 1 AndAlso found.Count > take Then
-            NextCursorId += 1 : id = NextCursorId
-            Cursors(id) = New Cursor With {.Docs = found, .Pos = take}
-        End If
-        Log("  -> " & Math.Min(take, found.Count) & " of " & found.Count & " docs, cursor " & id)
-        Return Reply(requestId, 0, id, 0, found.Take(take).ToList())
     End Function
 
     Function Command(c As Conn, db As String, cmd As BsonDocument) As BsonDocument
@@ -299,40 +255,23 @@ Module MongoStandIn
         Return Nothing
     End Function
 
-    Function IsOps(d As BsonDocument) As Boolean
-        Return d.ElementCount > 0 AndAlso d.GetElement(0).Name.StartsWith("$")
-    End Function
-
-    Function IsPlainValue(name As String, v As BsonValue) As Boolean ' an equality condition, not an operator or regex
-        Return Not name.StartsWith("$") AndAlso Not v.IsBsonRegularExpression AndAlso Not (v.IsBsonDocument AndAlso IsOps(v.AsBsonDocument))
-    End Function
-
     Function Update(ns As String, sel As BsonDocument, upd As BsonDocument, upsert As Boolean, multi As Boolean) As BsonDocument
         Dim list = Coll(ns), n = 0
+        If upd.Names.Any(Function(x) x.StartsWith("$")) Then Return ErrorDoc("update operators are not supported by this stand-in")
         Try
             For i = 0 To list.Count - 1
                 If Not Matches(list(i), sel) Then Continue For
-                Dim nd As BsonDocument
-                If IsOps(upd) Then
-                    nd = ApplyOps(list(i).DeepClone().AsBsonDocument, upd)
-                Else
-                    nd = upd.DeepClone().AsBsonDocument
-                    nd.Remove("_id")
-                    nd.InsertAt(0, New BsonElement("_id", list(i)("_id")))
-                End If
+                Dim nd = upd.DeepClone().AsBsonDocument
+                nd.Remove("_id")
+                nd.InsertAt(0, New BsonElement("_id", list(i)("_id")))
                 If Not ValuesEqual(nd("_id"), list(i)("_id")) Then Return ErrorDoc("Mod on _id not allowed")
                 list(i) = nd : n += 1
                 If Not multi Then Exit For
             Next
             If n > 0 Then Return New BsonDocument From {{"updatedExisting", True}, {"n", n}}
             If Not upsert Then Return New BsonDocument From {{"updatedExisting", False}, {"n", 0}}
-            Dim doc As BsonDocument
-            If IsOps(upd) Then
-                doc = ApplyOps(New BsonDocument(sel.Where(Function(e) IsPlainValue(e.Name, e.Value))), upd) ' query's equality fields, then the ops
-            Else
-                doc = upd.DeepClone().AsBsonDocument
-            End If
-            If Not doc.Contains("_id") AndAlso sel.Contains("_id") AndAlso IsPlainValue("_id", sel("_id")) Then doc.InsertAt(0, New BsonElement("_id", sel("_id")))
+            Dim doc = upd.DeepClone().AsBsonDocument
+            If Not doc.Contains("_id") AndAlso sel.Contains("_id") AndAlso Not sel("_id").IsBsonRegularExpression Then doc.InsertAt(0, New BsonElement("_id", sel("_id")))
             Dim err = InsertOne(ns, doc)
             If err IsNot Nothing Then Return ErrorDoc(err)
             Dim id = Coll(ns).Last()("_id")
@@ -340,19 +279,6 @@ Module MongoStandIn
         Catch ex As Exception
             Return ErrorDoc(ex.Message)
         End Try
-    End Function
-
-    Function ApplyOps(d As BsonDocument, upd As BsonDocument) As BsonDocument
-        For Each op In upd
-            For Each e In op.Value.AsBsonDocument
-                Select Case op.Name
-                    Case "$set", "$setOnInsert" : d(e.Name) = e.Value
-                    Case "$unset" : d.Remove(e.Name)
-                    Case Else : Throw New Exception("Invalid modifier specified: " & op.Name)
-                End Select
-            Next
-        Next
-        Return d
     End Function
 
     Function Delete(ns As String, sel As BsonDocument, singleRemove As Boolean) As BsonDocument
@@ -372,43 +298,19 @@ Module MongoStandIn
 
     ' ---------- matching, as MongoDB does it ----------
 
+    ' A query is field -> value (equality) or field -> regex, as Query.EQ and Query.Matches build it.
     Function Matches(d As BsonDocument, q As BsonDocument) As Boolean
         For Each e In q
-            Select Case e.Name
-                Case "$and" : If Not e.Value.AsBsonArray.All(Function(x) Matches(d, x.AsBsonDocument)) Then Return False
-                Case "$or" : If Not e.Value.AsBsonArray.Any(Function(x) Matches(d, x.AsBsonDocument)) Then Return False
-                Case "$nor" : If e.Value.AsBsonArray.Any(Function(x) Matches(d, x.AsBsonDocument)) Then Return False
-                Case Else
-                    If e.Name.StartsWith("$") Then Throw New Exception("bad query: unknown top level operator: " & e.Name)
-                    Dim v As BsonValue = Nothing
-                    Dim has = d.TryGetValue(e.Name, v)
-                    If Not FieldMatches(has, v, e.Value) Then Return False
-            End Select
-        Next
-        Return True
-    End Function
-
-    Function FieldMatches(has As Boolean, v As BsonValue, cond As BsonValue) As Boolean
-        If cond.IsBsonRegularExpression Then Return RegexMatch(has, v, cond.AsBsonRegularExpression)
-        If Not (cond.IsBsonDocument AndAlso IsOps(cond.AsBsonDocument)) Then Return EqMatch(has, v, cond)
-        Dim cd = cond.AsBsonDocument
-        For Each op In cd
-            Dim a = op.Value
-            Select Case op.Name
-                Case "$eq" : If Not EqMatch(has, v, a) Then Return False
-                Case "$ne" : If EqMatch(has, v, a) Then Return False
-                Case "$gt", "$gte", "$lt", "$lte"
-                    If Not has OrElse Not Elements(v).Any(Function(x) CompareOk(op.Name, x, a)) Then Return False
-                Case "$in" : If Not a.AsBsonArray.Any(Function(x) FieldMatches(has, v, x)) Then Return False
-                Case "$nin" : If a.AsBsonArray.Any(Function(x) FieldMatches(has, v, x)) Then Return False
-                Case "$exists" : If has <> a.ToBoolean() Then Return False
-                Case "$not" : If FieldMatches(has, v, a) Then Return False
-                Case "$regex"
-                    Dim re = If(a.IsBsonRegularExpression, a.AsBsonRegularExpression, New BsonRegularExpression(a.AsString, cd.GetValue("$options", "").AsString))
-                    If Not RegexMatch(has, v, re) Then Return False
-                Case "$options" ' goes with $regex
-                Case Else : Throw New Exception("bad query: invalid operator: " & op.Name)
-            End Select
+            If e.Name.StartsWith("$") Then Throw New Exception("bad query: unknown top level operator: " & e.Name)
+            Dim v As BsonValue = Nothing
+            Dim has = d.TryGetValue(e.Name, v)
+            If e.Value.IsBsonRegularExpression Then
+                If Not RegexMatch(has, v, e.Value.AsBsonRegularExpression) Then Return False
+            ElseIf e.Value.IsBsonDocument AndAlso e.Value.AsBsonDocument.Names.Any(Function(n) n.StartsWith("$")) Then
+                Throw New Exception("bad query: operators are not supported by this stand-in")
+            ElseIf Not EqMatch(has, v, e.Value) Then
+                Return False
+            End If
         Next
         Return True
     End Function
@@ -431,7 +333,7 @@ Module MongoStandIn
     End Function
 
     Function ValuesEqual(a As BsonValue, b As BsonValue) As Boolean
-        If a.IsNumeric AndAlso b.IsNumeric Then Return CompareNumbers(a, b) = 0
+        If a.IsNumeric AndAlso b.IsNumeric Then Return If(a.IsDouble OrElse b.IsDouble, a.ToDouble() = b.ToDouble(), a.ToInt64() = b.ToInt64())
         If a.BsonType <> b.BsonType Then Return False
         Select Case a.BsonType
             Case BsonType.String : Return String.Equals(a.AsString, b.AsString, StringComparison.Ordinal)
@@ -445,43 +347,5 @@ Module MongoStandIn
         End Select
     End Function
 
-    Function CompareNumbers(a As BsonValue, b As BsonValue) As Integer
-        If Not a.IsDouble AndAlso Not b.IsDouble Then Return a.ToInt64().CompareTo(b.ToInt64())
-        Return a.ToDouble().CompareTo(b.ToDouble())
-    End Function
 
-    ' MongoDB's order of types, then values within a type.
-    ReadOnly TypeOrder As String() = ("MinKey|Null,Undefined|Double,Int32,Int64|String,Symbol|Document|Array|Binary|ObjectId|Boolean|" &
-                                      "DateTime|Timestamp|RegularExpression").Split("|"c)
-    Function TypeRank(v As BsonValue) As Integer
-        If v.BsonType = BsonType.MaxKey Then Return 99
-        Dim i = Array.FindIndex(TypeOrder, Function(g) g.Split(","c).Contains(v.BsonType.ToString()))
-        Return If(i < 0, 50, i)
-    End Function
-
-    Function CompareValues(a As BsonValue, b As BsonValue) As Integer
-        Dim ra = TypeRank(a), rb = TypeRank(b)
-        If ra <> rb Then Return ra.CompareTo(rb)
-        If ra = 2 Then Return CompareNumbers(a, b)
-        If ra = 3 Then Return String.CompareOrdinal(a.ToString(), b.ToString())
-        Return a.CompareTo(b)
-    End Function
-
-    Function CompareOk(op As String, x As BsonValue, a As BsonValue) As Boolean
-        If TypeRank(x) <> TypeRank(a) Then Return False ' $gt etc. only compare within one type
-        Dim c = CompareValues(x, a)
-        Return If(op = "$gt", c > 0, If(op = "$gte", c >= 0, If(op = "$lt", c < 0, c <= 0)))
-    End Function
-
-    Class SortBy
-        Implements IComparer(Of BsonDocument)
-        Public Spec As BsonDocument
-        Function Compare(x As BsonDocument, y As BsonDocument) As Integer Implements IComparer(Of BsonDocument).Compare
-            For Each e In Spec
-                Dim c = CompareValues(x.GetValue(e.Name, BsonNull.Value), y.GetValue(e.Name, BsonNull.Value))
-                If c <> 0 Then Return If(e.Value.ToDouble() < 0, -c, c)
-            Next
-            Return 0
-        End Function
-    End Class
 End Module

@@ -31,7 +31,7 @@ Public Module StringExtender
     Function RemoveTagEspecifica(ByVal text As String, ByVal TAG As String) As String
         Dim result As String = ""
         Try
-            Dim regex As New System.Text.RegularExpressions.Regex("<[^>]*" & TAG & "[^>]*>", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.CultureInvariant)
+            Dim regex As New System.Text.RegularExpressions.Regex("</?" & TAG & "\b[^>]*>", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.CultureInvariant)
             result = text
             result = regex.Replace(result, "")
             regex = Nothing
@@ -115,7 +115,7 @@ Public Module StringExtender
     <System.Runtime.CompilerServices.Extension()>
     Function MakeLink(ByVal txt As String) As String
         'Função para Converter textos com links em HREF
-        Dim strRegex As String = "([http://][https://])([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&amp;\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
+        Dim strRegex As String = "(https?://)([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&amp;\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
         Dim myRegex As New System.Text.RegularExpressions.Regex(strRegex, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         Dim mc As System.Text.RegularExpressions.MatchCollection = myRegex.Matches(txt)
@@ -129,7 +129,7 @@ Public Module StringExtender
     <System.Runtime.CompilerServices.Extension()>
     Function MakeLinkNewAba(ByVal txt As String) As String
         'Função para Converter textos com links em HREF
-        Dim strRegex As String = "([http://][https://])([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&amp;\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
+        Dim strRegex As String = "(https?://)([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&amp;\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
         Dim myRegex As New System.Text.RegularExpressions.Regex(strRegex, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         Dim mc As System.Text.RegularExpressions.MatchCollection = myRegex.Matches(txt)

@@ -150,7 +150,8 @@ Public Class ImagemHandler
         End If
         Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "\"
         If Not File.Exists(DIRARQUIVO & Path.GetFileName(arquivo)) Then
-            canvas.Save(DIRARQUIVO & Path.GetFileName(arquivo), formato)
+            ' GDI+ takes the path as is (MONO_IOMAP does not map it): backslashes to the host's separator.
+            canvas.Save((DIRARQUIVO & Path.GetFileName(arquivo)).Replace("\"c, Path.DirectorySeparatorChar), formato)
         End If
         formato = Nothing
         bitmapOriginal.Dispose()
@@ -223,7 +224,8 @@ Public Class ImagemHandler
         End If
         Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop & "\"
         If Not File.Exists(DIRARQUIVO & Path.GetFileName(arquivo)) Then
-            canvas.Save(DIRARQUIVO & Path.GetFileName(arquivo), formato)
+            ' GDI+ takes the path as is (MONO_IOMAP does not map it): backslashes to the host's separator.
+            canvas.Save((DIRARQUIVO & Path.GetFileName(arquivo)).Replace("\"c, Path.DirectorySeparatorChar), formato)
         End If
         formato = Nothing
         bitmapOriginal.Dispose()
@@ -297,7 +299,8 @@ Public Class ImagemHandler
         End If
         Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2\"
         If Not File.Exists(DIRARQUIVO & Path.GetFileName(arquivo)) Then
-            canvas.Save(DIRARQUIVO & Path.GetFileName(arquivo), formato)
+            ' GDI+ takes the path as is (MONO_IOMAP does not map it): backslashes to the host's separator.
+            canvas.Save((DIRARQUIVO & Path.GetFileName(arquivo)).Replace("\"c, Path.DirectorySeparatorChar), formato)
         End If
 
         formato = Nothing

@@ -9,7 +9,7 @@ SITE=$(cd "${SITE:-$here/src}" && pwd)
 HTTP_PORT=${HTTP_PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9000}
 RUN_DIR=${RUN_DIR:-$here/.run}
-mkdir -p "$RUN_DIR/ngx" "$RUN_DIR/tz" "$RUN_DIR/mail"
+mkdir -p "$RUN_DIR/ngx" "$RUN_DIR/tz" "$RUN_DIR/mail/"{new,cur,tmp}
 trap 'trap - TERM; kill 0' INT TERM EXIT
 
 dotnet build "$here/src/App.vbproj" -nologo -v q

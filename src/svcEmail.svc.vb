@@ -42,7 +42,9 @@ Public Class svcADMSMTP
         mailSettings.Network.EnableSsl = smtp.SSL
 
         objConfig.AppSettings.Settings("EmailSMTP").Value = smtp.User
-        objConfig.Save()
+        ' Full: Mono hands out one cached Configuration, and a later save in the default mode drops
+        ' the sections read but not changed since the last save (the SMTP settings, the addresses).
+        objConfig.Save(ConfigurationSaveMode.Full)
 
         Return True
     End Function
@@ -71,7 +73,7 @@ Public Class svcADMSMTP
         objConfig.AppSettings.Settings("EmailContato").Value = email.EmailContato
         objConfig.AppSettings.Settings("EmailProposta").Value = email.EmailProposta
 
-        objConfig.Save()
+        objConfig.Save(ConfigurationSaveMode.Full)
 
         Return True
     End Function

@@ -174,16 +174,17 @@ Public Class svcADMBlog
             P.DHC = VL.DHC
 
             Dim DataSlug As String = StringExtender.ToSlug2(P.Titulo, 130)
-            QUERYB = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex(DataSlug, System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
-            ' The post's own record is left out, so saving it again keeps its slug.
+            QUERYB = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex("^" & DataSlug & "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
+            ' Matched whole (unlike the insert above), and the post's own record is left out, so saving
+            ' it again keeps its slug even when another post's slug contains it.
             If TB.Find(QUERYB).Where(Function(i) i.Id <> P.Id).Count = 0 Then
                 P.Slug = DataSlug
             Else
                 Dim c As Integer = 1
-                QUERYB = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex(DataSlug & c, System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
+                QUERYB = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex("^" & DataSlug & c & "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
                 Do While TB.Find(QUERYB).Where(Function(i) i.Id <> P.Id).Count > 0
                     c += 1
-                    QUERYB = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex(DataSlug & c, System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
+                    QUERYB = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex("^" & DataSlug & c & "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
                 Loop
                 P.Slug = DataSlug & c
             End If

@@ -17,13 +17,14 @@ Public Class SiteFixture
     Public ReadOnly Url As String = "http://127.0.0.1:18080/"
     Public ReadOnly Banco As MongoDB.Driver.MongoDatabase
     Private ReadOnly Inicio As Process
+    Private ReadOnly Temp As String
 
     Public Sub New()
         Raiz = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(Raiz, "scripts", "start.sh"))
             Raiz = Path.GetDirectoryName(Raiz.TrimEnd("/"c))
         Loop
-        Dim Temp As String = Path.Combine(Path.GetTempPath(), "site-" & Guid.NewGuid.ToString("N"))
+        Temp = Path.Combine(Path.GetTempPath(), "site-" & Guid.NewGuid.ToString("N"))
         Pasta = Path.Combine(Temp, "site")
         Correio = Path.Combine(Temp, "run", "mail", "new")
         Directory.CreateDirectory(Pasta)
@@ -66,6 +67,7 @@ Public Class SiteFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Process.Start("bash", "-c ""kill -TERM -- -" & Inicio.Id & """").WaitForExit()
         Inicio.WaitForExit(20000)
+        Directory.Delete(Temp, True)
     End Sub
 End Class
 

@@ -6,6 +6,9 @@
 '     Nothing: HttpContextFlowBehavior sets it around each call.
 ' (3) Mono's .svc handler lacks IRequiresSessionState, so the session is never loaded for .svc
 '     requests: SvcSessionModule wraps that handler in one that carries the marker interface.
+' (4) Mono's WCF reads every POST/PUT body with the request's content type, and an empty body
+'     (no content type, or JSON) throws in its listener thread, ending the process: SvcSessionModule
+'     marks a bodiless request as raw, which Mono does not parse.
 Imports System.Reflection
 Imports System.ServiceModel
 Imports System.ServiceModel.Activation
@@ -90,6 +93,7 @@ Public Class SvcSessionModule
         Dim h = ctx.Handler
         If h Is Nothing OrElse TypeOf h Is IRequiresSessionState Then Return
         If Not ctx.Request.CurrentExecutionFilePath.EndsWith(".svc", StringComparison.OrdinalIgnoreCase) Then Return
+        If ctx.Request.ContentLength = 0 Then ctx.Request.ContentType = "application/octet-stream"
         ctx.Handler = New SessionHandlerWrapper(h)
     End Sub
 

@@ -6,6 +6,6 @@ Public Class DataHora
     End Function
 
     Public Shared Function GMT() As String
-        GMT = DataHora.Now.Subtract(DateTime.UtcNow).TotalHours & ":00"
+        GMT = Math.Round(DataHora.Now.Subtract(DateTime.UtcNow).TotalHours) & ":00"
     End Function
 End Class

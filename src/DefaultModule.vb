@@ -34,9 +34,9 @@ Public Module DefaultModule
         For i = 1 To tamanho
             ' Sorteia(2) is 0 or 1, so each character is upper case about half the time.
             If Sorteia(2) + 1 = 2 Then
-                Vl = Vl + UCase(C(Sorteia(C.Length - 1) + 1))
+                Vl = Vl + UCase(C(Sorteia(C.Length)))
             Else
-                Vl = Vl + LCase(C(Sorteia(C.Length - 1) + 1))
+                Vl = Vl + LCase(C(Sorteia(C.Length)))
             End If
         Next
         Return Vl

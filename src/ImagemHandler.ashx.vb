@@ -15,6 +15,7 @@ Public Class ImagemHandler
     Dim width As Double = 0
     Dim height As Double = 0
     Dim COR As String = ""
+    Dim VARIANTE As String = ""
 
     Public ReadOnly Property IsReusable() As Boolean Implements System.Web.IHttpHandler.IsReusable
         Get
@@ -25,6 +26,12 @@ Public Class ImagemHandler
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
         If Trim(context.Request("cor")) <> "" Then
             COR = context.Request("cor")
+        End If
+        ' Grey or on a colour, a resized copy is kept apart from the plain one.
+        If context.Request("bw") = "1" Then
+            VARIANTE = "_bw"
+        ElseIf COR <> "" Then
+            VARIANTE = "_" & System.Text.RegularExpressions.Regex.Replace(COR, "\W", "")
         End If
 
         Dim arquivo As String = ""
@@ -40,6 +47,8 @@ Public Class ImagemHandler
                 PASTA = context.Request.PhysicalPath.Replace(Path.GetFileName(arquivo), "")
                 If Not File.Exists(arquivo) Then
                     For Each t As String In Directory.GetFiles(PASTA, Path.GetFileNameWithoutExtension(arquivo) & ".*")
+                        ' Only another image of that name stands in for it.
+                        If Not GetContentType(t).StartsWith("image/") Then Continue For
                         arquivo = t
                         Exit For
                     Next
@@ -52,13 +61,16 @@ Public Class ImagemHandler
             End If
 
             If IsNumeric(context.Request("w")) And IsNumeric(context.Request("h")) Then
-                If CDbl(context.Request("w")) >= 250 Or CDbl(context.Request("h")) >= 250 Then
+                If Not Tamanho(context.Request("w")) Or Not Tamanho(context.Request("h")) Then
+                    context.Response.StatusCode = 400
+                    context.Response.End()
                 End If
 
                 Dim SUFIX As String = ""
                 If context.Request("c") = "2" Or context.Request("c") = "1" Or context.Request("c") = "0" Then
                     SUFIX = "_" & context.Request("c")
                 End If
+                SUFIX &= VARIANTE
 
                 If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & context.Request("w") & "x" & context.Request("h") & SUFIX) Then
                     Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & context.Request("w") & "x" & context.Request("h") & SUFIX)
@@ -66,6 +78,7 @@ Public Class ImagemHandler
                 Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & context.Request("w") & "x" & context.Request("h") & SUFIX & "\"
 
                 If File.Exists(DIRARQUIVO & "\" & Path.GetFileName(arquivo)) Then
+                    context.Response.ContentType = GetContentType(context.Request.PhysicalPath)
                     context.Response.WriteFile(DIRARQUIVO & Path.GetFileName(arquivo))
                 Else
                     Try
@@ -105,7 +118,8 @@ Public Class ImagemHandler
         Dim canvas As New Bitmap(W, H, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
         Dim graphic As Graphics = Graphics.FromImage(canvas)
         If context.Request("bw") = "1" Then
-            bitmapOriginal = ImagemTonsDeCinza(Bitmap.FromFile(arquivo))
+            bitmapOriginal = ImagemTonsDeCinza(bitmapOriginal)
+            graphic.Clear(Color.White)
         ElseIf Trim(COR) = "" Then
             graphic.Clear(Color.White)
         Else
@@ -129,7 +143,7 @@ Public Class ImagemHandler
         retbarra = Nothing
         graphic.Dispose()
 
-        context.Response.ContentType = GetContentType(arquivo)
+        context.Response.ContentType = GetContentType(context.Request.PhysicalPath)
         Dim ext As String = Path.GetExtension(context.Request.PhysicalPath).ToLower
         Dim formato As System.Drawing.Imaging.ImageFormat
         If ext = ".jpg" Or ext = ".jpeg" Then
@@ -145,10 +159,10 @@ Public Class ImagemHandler
         End If
 
         canvas.Save(context.Response.OutputStream, formato)
-        If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H) Then
-            Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H)
+        If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & VARIANTE) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & VARIANTE)
         End If
-        Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "\"
+        Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & VARIANTE & "\"
         If Not File.Exists(DIRARQUIVO & Path.GetFileName(arquivo)) Then
             ' GDI+ takes the path as is (MONO_IOMAP does not map it): backslashes to the host's separator.
             canvas.Save((DIRARQUIVO & Path.GetFileName(arquivo)).Replace("\"c, Path.DirectorySeparatorChar), formato)
@@ -182,7 +196,7 @@ Public Class ImagemHandler
         Dim canvas As New Bitmap(newSize.Width, newSize.Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb)
         Dim graphic As Graphics = Graphics.FromImage(canvas)
         If context.Request("bw") = "1" Then
-            bitmapOriginal = ImagemTonsDeCinza(Bitmap.FromFile(arquivo))
+            bitmapOriginal = ImagemTonsDeCinza(bitmapOriginal)
         ElseIf Trim(COR) = "" Then
             graphic.Clear(Color.White)
         Else
@@ -219,10 +233,10 @@ Public Class ImagemHandler
         End If
 
         canvas.Save(context.Response.OutputStream, formato)
-        If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop) Then
-            Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop)
+        If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop & VARIANTE) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop & VARIANTE)
         End If
-        Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop & "\"
+        Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_" & crop & VARIANTE & "\"
         If Not File.Exists(DIRARQUIVO & Path.GetFileName(arquivo)) Then
             ' GDI+ takes the path as is (MONO_IOMAP does not map it): backslashes to the host's separator.
             canvas.Save((DIRARQUIVO & Path.GetFileName(arquivo)).Replace("\"c, Path.DirectorySeparatorChar), formato)
@@ -256,7 +270,7 @@ Public Class ImagemHandler
         Dim canvas As New Bitmap(W, H, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
         Dim graphic As Graphics = Graphics.FromImage(canvas)
         If context.Request("bw") = "1" Then
-            bitmapOriginal = ImagemTonsDeCinza(Bitmap.FromFile(arquivo))
+            bitmapOriginal = ImagemTonsDeCinza(bitmapOriginal)
         ElseIf Trim(COR) = "" Then
             graphic.Clear(Color.White)
         Else
@@ -294,10 +308,10 @@ Public Class ImagemHandler
         End If
 
         canvas.Save(context.Response.OutputStream, formato)
-        If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2") Then
-            Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2")
+        If Not Directory.Exists(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2" & VARIANTE) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2" & VARIANTE)
         End If
-        Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2\"
+        Dim DIRARQUIVO As String = Path.GetDirectoryName(arquivo) & "\" & W & "x" & H & "_2" & VARIANTE & "\"
         If Not File.Exists(DIRARQUIVO & Path.GetFileName(arquivo)) Then
             ' GDI+ takes the path as is (MONO_IOMAP does not map it): backslashes to the host's separator.
             canvas.Save((DIRARQUIVO & Path.GetFileName(arquivo)).Replace("\"c, Path.DirectorySeparatorChar), formato)
@@ -308,8 +322,16 @@ Public Class ImagemHandler
         canvas.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' True for a whole number of pixels from 1 to 4000, written with no sign, point or leading zero.
+    ''' </summary>
+    Private Shared Function Tamanho(valor As String) As Boolean
+        Return valor Like "[1-9]*" AndAlso Not valor Like "*[!0-9]*" AndAlso valor.Length <= 4 AndAlso CInt(valor) <= 4000
+    End Function
+
     Private Function ImagemTonsDeCinza(im As Image) As Image
         Dim bm As Bitmap = New Bitmap(im)
+        im.Dispose()
         For i As Int32 = 0 To bm.Size.Height - 1
             For j As Int32 = 0 To bm.Size.Width - 1
                 Dim z As Int32 = CInt(CInt(bm.GetPixel(j, i).R))

@@ -25,10 +25,9 @@ Public Class MongoF
     Public Shared Function AutoIncremento(Obj As String) As Integer
         Dim coll = MongoCTX.ConexaoMongoDB.GetCollection(Of DB.counters)("counters")
         Dim consulta = Query.EQ("_id", Obj)
-        Dim Contador = coll.FindOne(consulta)
+        ' Incremented by the server and read back in one step, so two callers never get the same number.
+        Dim Contador = coll.FindAndModify(New FindAndModifyArgs With {.Query = consulta, .Update = Update.Inc("seq", 1), .VersionReturned = FindAndModifyDocumentVersion.Modified}).GetModifiedDocumentAs(Of DB.counters)()
         If Not Contador Is Nothing Then
-            Contador.seq = Contador.seq + 1
-            coll.Save(Contador)
             Return Contador.seq
         Else
             Return 0

@@ -103,7 +103,7 @@ Public Module StringExtender
     <System.Runtime.CompilerServices.Extension()>
     Function isEmail(ByVal emailAddress As String) As Boolean
         'Esta função serve para validar Endereço de Email
-        Dim pattern As String = "^[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]@[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]\.[a-zA-Z][a-zA-Z\.]*[a-zA-Z]$"
+        Dim pattern As String = "^[a-zA-Z0-9]([\w\.-]*[a-zA-Z0-9])?@[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]\.[a-zA-Z][a-zA-Z\.]*[a-zA-Z]$"
         Dim emailAddressMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(emailAddress, pattern)
         If emailAddressMatch.Success Then
             Return True
@@ -118,11 +118,8 @@ Public Module StringExtender
         Dim strRegex As String = "(https?://)([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&amp;\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
         Dim myRegex As New System.Text.RegularExpressions.Regex(strRegex, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
-        Dim mc As System.Text.RegularExpressions.MatchCollection = myRegex.Matches(txt)
-
-        For Each m As System.Text.RegularExpressions.Match In mc
-            txt = txt.Replace(m.Value, "<a href='" & m.Value & "'>" & m.Value & "</a>")
-        Next
+        ' Each link found is wrapped once, where it stands, however often it appears.
+        txt = myRegex.Replace(txt, "<a href='$0'>$0</a>")
         Return txt
     End Function
 
@@ -132,11 +129,7 @@ Public Module StringExtender
         Dim strRegex As String = "(https?://)([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&amp;\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
         Dim myRegex As New System.Text.RegularExpressions.Regex(strRegex, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
-        Dim mc As System.Text.RegularExpressions.MatchCollection = myRegex.Matches(txt)
-
-        For Each m As System.Text.RegularExpressions.Match In mc
-            txt = txt.Replace(m.Value, "<a href=""" & m.Value & """ target=""_blank"">" & m.Value & "</a>")
-        Next
+        txt = myRegex.Replace(txt, "<a href=""$0"" target=""_blank"">$0</a>")
         Return txt
     End Function
 

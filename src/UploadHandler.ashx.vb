@@ -23,7 +23,8 @@ Public Class UploadHandler
             Catch ex As Exception
 
             End Try
-            If extensao = "" Then
+            ' Only the image types that Web.config hands to ImagemHandler are kept.
+            If Not {".jpg", ".jpeg", ".png", ".gif", ".bmp"}.Contains(extensao) Then
                 context.Response.StatusCode = 605
             Else
                 Dim token As String = ""
@@ -81,7 +82,8 @@ Public Class UploadHandler
             Catch ex As Exception
 
             End Try
-            If extensao = "" Then
+            ' Only the image types that Web.config hands to ImagemHandler are kept.
+            If Not {".jpg", ".jpeg", ".png", ".gif", ".bmp"}.Contains(extensao) Then
                 context.Response.StatusCode = 605
             Else
                 Dim token As String = ""

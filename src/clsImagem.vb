@@ -60,14 +60,15 @@ Public Class clsImagem
     End Sub
 
     Shared Sub GirarEsquerda(ByVal arquivo As String)
-        Dim image As Bitmap = Bitmap.FromFile(arquivo)
+        ' Read from a copy in memory: Image.FromFile would keep the file locked, and saving over it would fail.
+        Dim image As Bitmap = Bitmap.FromStream(New MemoryStream(File.ReadAllBytes(arquivo)))
         ' Rotates 270 degrees clockwise, which is a quarter turn to the left.
         image.RotateFlip(RotateFlipType.Rotate270FlipNone)
         image.Save(arquivo)
         image.Dispose()
     End Sub
     Shared Sub GirarDireita(ByVal arquivo As String)
-        Dim image As Bitmap = Bitmap.FromFile(arquivo)
+        Dim image As Bitmap = Bitmap.FromStream(New MemoryStream(File.ReadAllBytes(arquivo)))
         image.RotateFlip(RotateFlipType.Rotate90FlipNone)
         image.Save(arquivo)
         image.Dispose()

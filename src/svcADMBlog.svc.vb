@@ -40,7 +40,7 @@ Public Class svcADMBlog
         Dim TB = MongoCTX.ConexaoMongoDB.GetCollection(Of Blog)("tbBlog")
         Dim L As New List(Of Blog)
         ' FindAll loads every post, so the sorting, Skip and Take run in memory.
-        For Each Item In TB.FindAll.OrderBy(Function(O) FormatDateTime(O.DHC, DateFormat.GeneralDate)).Skip(PAGINA * QTDE).Take(QTDE)
+        For Each Item In TB.FindAll.OrderBy(Function(O) CDate(O.DHC)).Skip(PAGINA * QTDE).Take(QTDE)
             ' Only these five fields are copied; the rest of each returned item keeps its default
             ' value.
             L.Add(New Blog With {.Id = Item.Id, .Titulo = Item.Titulo, .Status = Item.Status, .DataHora = FormatDateTime(Item.DataHora, DateFormat.GeneralDate), .DHC = FormatDateTime(Item.DHC, DateFormat.GeneralDate)})

@@ -34,9 +34,8 @@ Public Class svcADMParceiros
 
         Dim coll As MongoDB.Driver.MongoCollection(Of DB.Parceiro) = MongoCTX.ConexaoMongoDB.GetCollection(Of DB.Parceiro)("tbParceiros")
         Dim Lista As New List(Of DB.Parceiro)
-        ' Ordered by the formatted DHC text, so the order follows string comparison of that
-        ' format.
-        For Each i As DB.Parceiro In coll.FindAll.OrderBy(Function(p) FormatDateTime(p.DHC)).Skip(PAGINA * QTDE).Take(QTDE)
+        ' Ordered by the creation date.
+        For Each i As DB.Parceiro In coll.FindAll.OrderBy(Function(p) CDate(p.DHC)).Skip(PAGINA * QTDE).Take(QTDE)
             ' The copy leaves out Token and reformats DHC for display.
             Lista.Add(New DB.Parceiro With {.Id = i.Id, .Titulo = i.Titulo, .Status = i.Status, .Link = i.Link, .DHC = FormatDateTime(i.DHC)})
         Next

@@ -294,6 +294,9 @@ Public Class svcADMUsuarios
                                                     New MongoDB.Bson.BsonRegularExpression(New System.Text.RegularExpressions.Regex("^" & System.Text.RegularExpressions.Regex.Escape(P.Email) & "$",
                                                                                                            System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
 
+        ' An email that another user has, in any letter case, rejects the change with False, as in Cadastra.
+        If c.Find(q).Where(Function(i) i.Id <> u.Id).Count > 0 Then Return False
+
         ' The email is written only when this user's record does not already match it ignoring
         ' case. A change of letter case alone is therefore not saved.
         If c.Find(q).Where(Function(i) i.Id = P.ID).Count = 0 Then u.Email = P.Email

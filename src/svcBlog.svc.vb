@@ -42,9 +42,8 @@ Public Class svcBlog
         If IsNumeric(ID) Then
             QUERY = Builders.Query.EQ("_id", CInt(ID))
         Else
-            ' Escape makes the slug literal text. The match ignores case and is unanchored, so the
-            ' first post whose slug contains the text is returned.
-            QUERY = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(ID), System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
+            ' Escape makes the slug literal text. The match ignores case and takes the whole slug.
+            QUERY = Builders.Query.Matches("Slug", New BsonRegularExpression(New System.Text.RegularExpressions.Regex("^" & System.Text.RegularExpressions.Regex.Escape(ID) & "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
         End If
         Dim P As Blog = TB.FindOne(QUERY)
         If P IsNot Nothing Then

@@ -31,8 +31,8 @@ Public Class AdminTests
         Return Email
     End Function
 
-    Private Shared Function Envia(c As HttpClient, modulo As String, bytes As Byte(), Optional id As String = Nothing) As HttpResponseMessage
-        Dim F As New MultipartFormDataContent From {{New StringContent(modulo), "modulo"}, {New ByteArrayContent(bytes), "imagem", "foto.png"}}
+    Private Shared Function Envia(c As HttpClient, modulo As String, bytes As Byte(), Optional id As String = Nothing, Optional nome As String = "foto.png") As HttpResponseMessage
+        Dim F As New MultipartFormDataContent From {{New StringContent(modulo), "modulo"}, {New ByteArrayContent(bytes), "imagem", nome}}
         If id IsNot Nothing Then F.Add(New StringContent(id), "ID")
         Return c.PostAsync("UploadHandler.ashx", F).Result
     End Function
@@ -95,6 +95,8 @@ Public Class AdminTests
         Assert.Equal({"Ana B", "anab@teste"}, {Lida.Nome, Lida.Email})
         Assert.Equal({1}, Lida.Nivel)
         Entra("anab@teste", "s3")
+        Assert.False(Pede(Of Boolean)(c, "PUT", U & "Usuario", New With {.ID = CStr(Id), .Nome = "Ana B", .Email = "Admin@localhost", .NivelAcesso = 1}))
+        Assert.Equal("anab@teste", TB.FindOne(Query.EQ("_id", Id)).Email)
 
         Assert.False(Pede(Of Boolean)(c, "PUT", U & "MudaStatus/" & Id))
         Assert.False(TB.FindOne(Query.EQ("_id", Id)).Status)
@@ -178,5 +180,7 @@ Public Class AdminTests
         Assert.Equal("7777", Envia(c, "parceiros", {1}, "7777").Content.ReadAsStringAsync().Result)
         Assert.Equal("7777", Envia(c, "parceiros", {9, 9, 9}, "7777").Content.ReadAsStringAsync().Result)
         Assert.Equal({9, 9, 9}, File.ReadAllBytes(Path.Combine(Site.Pasta, "images", "parceiros", "7777.png")))
+        Assert.Equal(605, CInt(Envia(c, "blog", {1}, "7778", "pagina.aspx").StatusCode))
+        Assert.Empty(Directory.GetFiles(Path.Combine(Site.Pasta, "images", "blog"), "7778.*"))
     End Sub
 End Class

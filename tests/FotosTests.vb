@@ -63,6 +63,9 @@ Public Class FotosTests
         Assert.Equal("image/png", Original.Content.Headers.ContentType.MediaType)
         Assert.Equal(New Size(400, 200), New Bitmap(Original.Content.ReadAsStreamAsync().Result).Size)
         Assert.Equal("", c.GetStringAsync("images/testes/nenhuma.png").Result)
+        ' A missing image is not answered with another kind of file of the same name.
+        File.WriteAllText(Pasta & "/b.config", "<configuration />")
+        Assert.Equal("", c.GetStringAsync("images/testes/b.png").Result)
 
         ' Fitted on a white 100x100 canvas, the image 100x50 in the middle.
         Dim Ajustada = Baixa(c, "images/testes/a.png?w=100&h=100")
@@ -70,6 +73,10 @@ Public Class FotosTests
         Assert.Equal(Color.White.ToArgb, Ajustada.GetPixel(0, 0).ToArgb)
         Assert.Equal(Color.Red.ToArgb, Ajustada.GetPixel(90, 50).ToArgb)
         Assert.True(File.Exists(Pasta & "/100x100/a.png"))
+        Assert.Equal("image/png", c.GetAsync("images/testes/a.png?w=100&h=100").Result.Content.Headers.ContentType.MediaType)
+        ' Sizes are whole numbers of pixels, up to 4000; others make no image and no folder.
+        Assert.Equal(400, CInt(c.GetAsync("images/testes/a.png?w=-5&h=100").Result.StatusCode))
+        Assert.False(Directory.Exists(Pasta & "/-5x100"))
         Assert.Equal(Color.Red.ToArgb, Baixa(c, "images/testes/a.png?w=100&h=101&cor=ff0000").GetPixel(0, 0).ToArgb)
 
         ' Shrunk to fit, never enlarged; cropped to fill.
@@ -82,5 +89,6 @@ Public Class FotosTests
 
         Dim Cinza = Baixa(c, "images/testes/a.png?w=100&h=102&bw=1").GetPixel(90, 51)
         Assert.True(Cinza.R > 0 AndAlso Cinza.R = Cinza.G AndAlso Cinza.G = Cinza.B)
+        Assert.Equal(Color.Red.ToArgb, Baixa(c, "images/testes/a.png?w=100&h=102").GetPixel(90, 51).ToArgb)
     End Sub
 End Class

@@ -98,15 +98,16 @@ Public Class HelperTests
         Assert.Equal("cafe com acucar e pao", "Café com Açúcar e PÃO".tira_acentos())
         Assert.True("joao.silva@exemplo.com.br".isEmail())
         Assert.False("joao@exemplo".isEmail())
-        Dim Texto = "Fale com Thiago: http://a.com e https://www.b.org/p?x=1 hoje"
-        Assert.Equal("Fale com Thiago: <a href='http://a.com'>http://a.com</a> e <a href='https://www.b.org/p?x=1'>https://www.b.org/p?x=1</a> hoje", Texto.MakeLink())
-        Assert.Equal("Fale com Thiago: <a href=""http://a.com"" target=""_blank"">http://a.com</a> e <a href=""https://www.b.org/p?x=1"" target=""_blank"">https://www.b.org/p?x=1</a> hoje", Texto.MakeLinkNewAba())
+        ' A link that appears twice is wrapped once in each place.
+        Dim Texto = "Fale com Thiago: http://a.com e https://www.b.org/p?x=1 hoje, http://a.com"
+        Assert.Equal("Fale com Thiago: <a href='http://a.com'>http://a.com</a> e <a href='https://www.b.org/p?x=1'>https://www.b.org/p?x=1</a> hoje, <a href='http://a.com'>http://a.com</a>", Texto.MakeLink())
+        Assert.Equal("Fale com Thiago: <a href=""http://a.com"" target=""_blank"">http://a.com</a> e <a href=""https://www.b.org/p?x=1"" target=""_blank"">https://www.b.org/p?x=1</a> hoje, <a href=""http://a.com"" target=""_blank"">http://a.com</a>", Texto.MakeLinkNewAba())
     End Sub
 
     <Fact>
     Public Sub LikeKeepsItemsWhoseNamedPropertyMatchesIgnoringCase()
         Dim Itens As New List(Of Object) From {New DB.Usuario With {.Id = 1, .Nome = "Ana Souza"},
-            New DB.Usuario With {.Id = 2, .Nome = "Bruno"}, New DB.Usuario With {.Id = 3, .Nome = "SOUZA"}, New Uri("http://souza/")}
+            New DB.Usuario With {.Id = 2, .Nome = "Bruno"}, New DB.Usuario With {.Id = 3, .Nome = "SOUZA"}, New Uri("http://souza/"), New DB.Usuario With {.Id = 4}}
         Assert.Equal({1, 3}, Itens.AsQueryable().Like("Nome", "souza$").Cast(Of DB.Usuario).Select(Function(U) U.Id))
     End Sub
 

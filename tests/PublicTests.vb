@@ -13,8 +13,9 @@ Public Class PublicTests
     Public Sub BlogShowsOnlyPublishedPostsNewestFirstAndFindsOneBySlugOrId()
         Dim TB = Site.Banco.GetCollection(Of DB.Blog)("tbBlog")
         TB.RemoveAll()
-        For Each P In {New DB.Blog With {.Id = 1, .Titulo = "Primeiro", .Slug = "primeiro", .Status = True, .DataHora = "2026-01-01T10:30:00", .DHC = "2026-01-01T10:30:00"},
-                       New DB.Blog With {.Id = 2, .Titulo = "Rascunho", .Slug = "rascunho", .Status = False, .DataHora = "2026-02-01T10:30:00", .DHC = "2026-02-01T10:30:00"},
+        ' The draft comes first, its slug holding another post's whole slug.
+        For Each P In {New DB.Blog With {.Id = 2, .Titulo = "Rascunho", .Slug = "rascunho-primeiro", .Status = False, .DataHora = "2026-02-01T10:30:00", .DHC = "2026-02-01T10:30:00"},
+                       New DB.Blog With {.Id = 1, .Titulo = "Primeiro", .Slug = "primeiro", .Status = True, .DataHora = "2026-01-01T10:30:00", .DHC = "2026-01-01T10:30:00"},
                        New DB.Blog With {.Id = 3, .Titulo = "Terceiro", .Slug = "terceiro", .Status = True, .DataHora = "2026-03-01T10:30:00", .DHC = "2026-03-01T10:30:00"}}
             TB.Insert(P)
         Next

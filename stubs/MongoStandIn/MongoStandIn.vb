@@ -219,6 +219,16 @@ Module MongoStandIn
                 Dim skip = CInt(cmd.GetValue("skip", 0).ToDouble()), limit = Math.Abs(CInt(cmd.GetValue("limit", 0).ToDouble()))
                 n = Math.Max(0, n - skip) : If limit > 0 Then n = Math.Min(n, limit)
                 Return New BsonDocument From {{"n", CDbl(n)}, {"ok", 1.0}}
+            Case "findandmodify" ' only a $inc update of the first match, as MongoF.AutoIncremento sends it
+                Dim d = Find(db & "." & cmd(0).AsString, cmd("query").AsBsonDocument).FirstOrDefault()
+                Dim antes = If(d Is Nothing, Nothing, d.DeepClone())
+                If d IsNot Nothing Then
+                    For Each e In cmd("update")("$inc").AsBsonDocument
+                        Dim v = d.GetValue(e.Name, 0)
+                        d(e.Name) = If(v.IsInt32 AndAlso e.Value.IsInt32, CType(New BsonInt32(v.AsInt32 + e.Value.AsInt32), BsonValue), New BsonDouble(v.ToDouble() + e.Value.ToDouble()))
+                    Next
+                End If
+                Return New BsonDocument From {{"value", If(If(cmd.GetValue("new", False).ToBoolean(), d, antes), BsonNull.Value)}, {"ok", 1.0}}
             Case Else
                 Return New BsonDocument From {{"ok", 0.0}, {"errmsg", "no such cmd: " & name}, {"code", 59}}
         End Select

@@ -13,7 +13,7 @@ Public Module LinqExtender
         For Each original As T In source
             If original.GetType.GetProperty(propriedade) IsNot Nothing Then
                 Dim prop As PropertyInfo = original.GetType.GetProperty(propriedade)
-                If r.IsMatch(prop.GetValue(original, Nothing)) Then
+                If r.IsMatch(If(CStr(prop.GetValue(original, Nothing)), "")) Then
                     lista.Add(original)
                 End If
             End If

@@ -6,6 +6,8 @@ Public Class UploadHandler
     Implements System.Web.IHttpHandler, IRequiresSessionState
 
     Dim IDCliente As Integer = 0
+    ' Only the image types that Web.config hands to ImagemHandler are kept.
+    Private Shared ReadOnly TiposImagem() As String = {".jpg", ".jpeg", ".png", ".gif", ".bmp"}
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         context.Server.ScriptTimeout = 10800
@@ -23,8 +25,7 @@ Public Class UploadHandler
             Catch ex As Exception
 
             End Try
-            ' Only the image types that Web.config hands to ImagemHandler are kept.
-            If Not {".jpg", ".jpeg", ".png", ".gif", ".bmp"}.Contains(extensao) Then
+            If Not TiposImagem.Contains(extensao) Then
                 context.Response.StatusCode = 605
             Else
                 Dim token As String = ""
@@ -82,8 +83,7 @@ Public Class UploadHandler
             Catch ex As Exception
 
             End Try
-            ' Only the image types that Web.config hands to ImagemHandler are kept.
-            If Not {".jpg", ".jpeg", ".png", ".gif", ".bmp"}.Contains(extensao) Then
+            If Not TiposImagem.Contains(extensao) Then
                 context.Response.StatusCode = 605
             Else
                 Dim token As String = ""

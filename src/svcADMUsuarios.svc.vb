@@ -294,12 +294,13 @@ Public Class svcADMUsuarios
                                                     New MongoDB.Bson.BsonRegularExpression(New System.Text.RegularExpressions.Regex("^" & System.Text.RegularExpressions.Regex.Escape(P.Email) & "$",
                                                                                                            System.Text.RegularExpressions.RegexOptions.IgnoreCase)))
 
+        Dim Donos As List(Of DB.Usuario) = c.Find(q).ToList
         ' An email that another user has, in any letter case, rejects the change with False, as in Cadastra.
-        If c.Find(q).Where(Function(i) i.Id <> u.Id).Count > 0 Then Return False
+        If Donos.Where(Function(i) i.Id <> u.Id).Count > 0 Then Return False
 
         ' The email is written only when this user's record does not already match it ignoring
         ' case. A change of letter case alone is therefore not saved.
-        If c.Find(q).Where(Function(i) i.Id = P.ID).Count = 0 Then u.Email = P.Email
+        If Donos.Where(Function(i) i.Id = P.ID).Count = 0 Then u.Email = P.Email
 
         ' The whole access level is replaced, not merged with the old one.
         u.Nivel = P.NivelAcesso

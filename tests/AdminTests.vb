@@ -4,7 +4,7 @@ Imports System.Net.Http
 Imports MongoDB.Driver.Builders
 
 ''' <summary>
-''' Jobs 6 to 9 and 11: the admin panel over HTTP, each client keeping its own session cookie.
+''' The admin panel over HTTP, each client keeping its own session cookie.
 ''' </summary>
 <Collection("Site")>
 Public Class AdminTests

@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Net.Http
 
 ''' <summary>
-''' Jobs 4 and 10: the contact form, e-mailed through the SMTP server to the addresses in Web.config,
+''' The contact form, e-mailed through the SMTP server to the addresses in Web.config,
 ''' and the admin mail settings that change them.
 ''' </summary>
 <Collection("Site")>

@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Net.Http
 
 ''' <summary>
-''' Jobs 3 and 5: the photo galleries (folders under images/fotos) and the image handler.
+''' The photo galleries (folders under images/fotos) and the image handler.
 ''' </summary>
 <Collection("Site")>
 Public Class FotosTests

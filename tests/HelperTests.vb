@@ -7,7 +7,7 @@ Imports System.Web.SessionState
 Imports ICSharpCode.SharpZipLib.Zip
 
 ''' <summary>
-''' Jobs 12 to 17: the helper calls, from VB code as a caller would, without the site.
+''' The helper calls, from VB code as a caller would, without the site.
 ''' </summary>
 Public Class HelperTests
 

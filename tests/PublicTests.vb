@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 1 and 2: the public blog and partners, from data put in through the driver.
+''' The public blog and partners, from data put in through the driver.
 ''' </summary>
 <Collection("Site")>
 Public Class PublicTests

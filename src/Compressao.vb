@@ -10,21 +10,21 @@ Public Class Compressao
     ''' </summary>
     Public Function Descompactar(ByVal ficheiroZip As String, ByVal pastaDeDestino As String) As Integer
         Dim Resultado As Integer = -1
-        Dim entrySamplingStream As ZipInputStream = Nothing
+        Dim fluxoZip As ZipInputStream = Nothing
         Try
-            entrySamplingStream = New ZipInputStream(File.OpenRead(ficheiroZip))
+            fluxoZip = New ZipInputStream(File.OpenRead(ficheiroZip))
 
-            Dim theEen As ZipEntry = entrySamplingStream.GetNextEntry()
+            Dim entrada As ZipEntry = fluxoZip.GetNextEntry()
 
-            While Not theEen Is Nothing
+            While Not entrada Is Nothing
 
-                Dim nomeDeDestino As String = Path.Combine(pastaDeDestino, theEen.Name)
+                Dim nomeDeDestino As String = Path.Combine(pastaDeDestino, entrada.Name)
 
                 ' An entry whose path resolves outside the target folder, such as "..\x", is
                 ' skipped.
                 If Not DentroDaPasta(nomeDeDestino, pastaDeDestino) Then
                     ' entrada fora da pasta de destino é ignorada
-                ElseIf theEen.IsDirectory() Then
+                ElseIf entrada.IsDirectory() Then
                     Directory.CreateDirectory(nomeDeDestino)
                 Else
                     Dim BlockSize As Integer = 2048
@@ -36,24 +36,24 @@ Public Class Compressao
                     End If
 
                     ' A VB bound is the last index, so this buffer holds 2049 bytes.
-                    Dim Volume(BlockSize) As Byte
+                    Dim Bloco(BlockSize) As Byte
 
                     ' FileMode.Create overwrites an existing file of the same name.
                     Using FicheiroDescompactado As FileStream = New FileStream(nomeDeDestino, FileMode.Create)
 
                         Do
                             ' BlockSize now holds the number of bytes read, and 0 ends the entry.
-                            BlockSize = entrySamplingStream.Read(Volume, 0, Volume.Length)
+                            BlockSize = fluxoZip.Read(Bloco, 0, Bloco.Length)
 
                             If BlockSize > 0 Then
-                                FicheiroDescompactado.Write(Volume, 0, BlockSize)
+                                FicheiroDescompactado.Write(Bloco, 0, BlockSize)
                             Else
                                 Exit Do
                             End If
                         Loop
                     End Using
                 End If
-                theEen = entrySamplingStream.GetNextEntry()
+                entrada = fluxoZip.GetNextEntry()
             End While
             Resultado = 1
 
@@ -61,8 +61,8 @@ Public Class Compressao
             Resultado = 0
 
         Finally
-            If (entrySamplingStream IsNot Nothing) Then
-                entrySamplingStream.Close()
+            If (fluxoZip IsNot Nothing) Then
+                fluxoZip.Close()
             End If
         End Try
         Return Resultado

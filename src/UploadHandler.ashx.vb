@@ -17,11 +17,11 @@ Public Class UploadHandler
                 context.Response.StatusCode = 605
                 Exit Sub
             End If
-            Dim targemArquivo As HttpPostedFile = context.Request.Files("imagem")
+            Dim arquivoImagem As HttpPostedFile = context.Request.Files("imagem")
 
             Dim extensao As String = ""
             Try
-                extensao = System.IO.Path.GetExtension(targemArquivo.FileName).ToLower
+                extensao = System.IO.Path.GetExtension(arquivoImagem.FileName).ToLower
             Catch ex As Exception
 
             End Try
@@ -60,12 +60,12 @@ Public Class UploadHandler
                         Next
                     Next
                 End If
-                Dim destino As String = CaminhoW & "images\parceiros\" & token & System.IO.Path.GetExtension(targemArquivo.FileName)
+                Dim destino As String = CaminhoW & "images\parceiros\" & token & System.IO.Path.GetExtension(arquivoImagem.FileName)
                 If Not DentroDaPasta(CaminhoW & "images\parceiros", destino) Then
                     context.Response.StatusCode = 605
                     Return
                 End If
-                targemArquivo.SaveAs(destino)
+                arquivoImagem.SaveAs(destino)
                 context.Response.Write(token)
             End If
             Return
@@ -75,11 +75,11 @@ Public Class UploadHandler
                 context.Response.StatusCode = 605
                 Exit Sub
             End If
-            Dim targemArquivo As HttpPostedFile = context.Request.Files("imagem")
+            Dim arquivoImagem As HttpPostedFile = context.Request.Files("imagem")
 
             Dim extensao As String = ""
             Try
-                extensao = System.IO.Path.GetExtension(targemArquivo.FileName).ToLower
+                extensao = System.IO.Path.GetExtension(arquivoImagem.FileName).ToLower
             Catch ex As Exception
 
             End Try
@@ -118,12 +118,12 @@ Public Class UploadHandler
                         Next
                     Next
                 End If
-                Dim destino As String = CaminhoW & "images\blog\" & token & System.IO.Path.GetExtension(targemArquivo.FileName)
+                Dim destino As String = CaminhoW & "images\blog\" & token & System.IO.Path.GetExtension(arquivoImagem.FileName)
                 If Not DentroDaPasta(CaminhoW & "images\blog", destino) Then
                     context.Response.StatusCode = 605
                     Return
                 End If
-                targemArquivo.SaveAs(destino)
+                arquivoImagem.SaveAs(destino)
                 context.Response.Write(token)
             End If
             Return

@@ -104,9 +104,6 @@ Public Class ImagemHandler
     Sub GeraIMG(ByVal context As HttpContext, ByVal arquivo As String, ByVal W As Integer, ByVal H As Integer)
         Dim bitmapOriginal As Bitmap = System.Drawing.Image.FromFile(arquivo)
 
-        Dim w_org As Integer = bitmapOriginal.Width
-        Dim h_org As Integer = bitmapOriginal.Height
-
         Dim w_dest As Integer = W
         Dim h_dest As Integer = CInt(bitmapOriginal.Height / (bitmapOriginal.Width / w_dest))
         If h_dest > H Then
@@ -334,10 +331,10 @@ Public Class ImagemHandler
         im.Dispose()
         For i As Int32 = 0 To bm.Size.Height - 1
             For j As Int32 = 0 To bm.Size.Width - 1
-                Dim z As Int32 = CInt(CInt(bm.GetPixel(j, i).R))
-                Dim g As Int32 = CInt(CInt(bm.GetPixel(j, i).G))
-                Dim r As Int32 = CInt(CInt(bm.GetPixel(j, i).B))
-                Dim result As Int32 = CInt(CInt(Int(0.3 * z) + Int(0.6 * g) + Int(0.06 * r)))
+                Dim r As Int32 = bm.GetPixel(j, i).R
+                Dim g As Int32 = bm.GetPixel(j, i).G
+                Dim b As Int32 = bm.GetPixel(j, i).B
+                Dim result As Int32 = CInt(Int(0.3 * r) + Int(0.6 * g) + Int(0.06 * b))
                 bm.SetPixel(j, i, Color.FromArgb(result, result, result))
             Next
         Next
@@ -353,11 +350,11 @@ Public Class ImagemHandler
                 If File.Exists(DIR & "\contador.xml") Then
                     xDoc = XDocument.Load(DIR & "\contador.xml")
 
-                    Dim Tervet = From PRODUTO As XElement In xDoc.Root.Elements("foto")
-                                Where PRODUTO.Attribute("ID").Value = NOMEFOTO
-                                Select PRODUTO
-                    If Tervet IsNot Nothing AndAlso Tervet.Count > 0 Then
-                        Tervet.First.Attribute("Contador").Value = CDbl(Tervet.First.Attribute("Contador").Value) + 1
+                    Dim Contagem = From ELEMENTO As XElement In xDoc.Root.Elements("foto")
+                                Where ELEMENTO.Attribute("ID").Value = NOMEFOTO
+                                Select ELEMENTO
+                    If Contagem IsNot Nothing AndAlso Contagem.Count > 0 Then
+                        Contagem.First.Attribute("Contador").Value = CDbl(Contagem.First.Attribute("Contador").Value) + 1
                     Else
                         xDoc.Element("contador").Add(New XElement("foto",
                                                          New XAttribute("ID", NOMEFOTO),

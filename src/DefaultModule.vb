@@ -33,7 +33,7 @@ Public Module DefaultModule
         Vl = ""
         For i = 1 To tamanho
             ' Sorteia(2) is 0 or 1, so each character is upper case about half the time.
-            If Sorteia(2) + 1 = 2 Then
+            If Sorteia(2) = 1 Then
                 Vl = Vl + UCase(C(Sorteia(C.Length)))
             Else
                 Vl = Vl + LCase(C(Sorteia(C.Length)))

@@ -14,8 +14,6 @@ Public Class clsEmail
     Public Shared Sub EmailENVIAR(ByVal assunto As String, ByVal StrConteudo As String, ByVal emailCli() As String, ByVal emailRe As String, Optional ByVal emailCopiaOculta() As String = Nothing, Optional ByVal ANEXOS As List(Of String) = Nothing)
         '====================================================================================
         '=Monta e Envia o e-mail
-        Dim MSG As String = ""
-        MSG = StrConteudo
         ' == Mensagem que será enviada ==
         Dim Mensagem As New MailMessage()
         Mensagem.From = New MailAddress(CYTARIA.Config.Settings.EmailSMTP)
@@ -32,13 +30,13 @@ Public Class clsEmail
         Next
 
         If ANEXOS IsNot Nothing Then
-            For Each Adress As String In ANEXOS
+            For Each Anexo As String In ANEXOS
                 ' Each entry is a file path that is opened as an attachment.
-                Mensagem.Attachments.Add(New Attachment(Adress))
+                Mensagem.Attachments.Add(New Attachment(Anexo))
             Next
         End If
 
-        Mensagem.Body = MSG
+        Mensagem.Body = StrConteudo
         Mensagem.IsBodyHtml = True
 
         Mensagem.Subject = assunto

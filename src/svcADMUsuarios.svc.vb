@@ -1,7 +1,7 @@
 Imports System.ServiceModel
 Imports System.ServiceModel.Web
 Imports System.Web
-Imports CYTARIA.CriptoGrafia
+Imports CYTARIA.Criptografia
 Imports System.ServiceModel.Activation
 
 ''' <summary>

@@ -36,7 +36,6 @@ Public Class ImagemHandler
 
         Dim arquivo As String = ""
         Dim PASTA As String = context.Request.ServerVariables("APPL_PHYSICAL_PATH")
-        Dim NOMEARQUIVO As String = ""
         arquivo = context.Request.PhysicalPath
 
         If Not Directory.Exists(Path.GetDirectoryName(arquivo)) Then

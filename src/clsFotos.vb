@@ -10,8 +10,6 @@ Public Class clsFotos
         ' Any error reading legenda.xml leaves R empty, and the file scan below picks the photo
         ' instead.
         Try
-            Dim imageItem As String = ""
-            Dim S As String = ""
             If IO.Directory.Exists(CaminhoW & "images\fotos\" & ID) Then
                 Dim XML As XDocument
                 If IO.File.Exists(CaminhoW & "images\fotos\" & ID & "\legenda.xml") Then
@@ -19,7 +17,7 @@ Public Class clsFotos
                 End If
                 ' The cover is the first legenda element with Capa = 1, and only if a file named
                 ' after its ID exists.
-                Dim F As IEnumerable(Of XElement) = XML.Root.Elements("legenda").Where(Function(L) L.Attribute("Capa").Value = 1).Select(Function(L) L)
+                Dim F As IEnumerable(Of XElement) = XML.Root.Elements("legenda").Where(Function(L) L.Attribute("Capa").Value = 1)
                 If Not F Is Nothing AndAlso F.Count > 0 Then
                     If IO.Directory.GetFiles(CaminhoW & "images\fotos\" & ID, F.First().Attribute("ID").Value & ".*").Length > 0 Then
                         R = F.First().Attribute("ID").Value
